@@ -13,7 +13,7 @@ Partial Public Class _Testing
     Public TheTB As New System.Web.UI.DataBinder
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        sqlconn.ConnectionString = "Server = dbserver.example; Database = MAN_DREP; integrated security=true"
+        sqlconn.ConnectionString = ConfigurationManager.ConnectionStrings("MAN_DREP").ConnectionString
         ' Binding only on first load lets postbacks keep the grid from view state, so a row
         ' command doesn't wipe it.
         If Not (Page.IsPostBack) Then
@@ -22,7 +22,7 @@ Partial Public Class _Testing
     End Sub
 
     Sub BindData()
-        Dim strConnString As String = "Server = dbserver.example; Database = MAN_DREP; integrated security=true"
+        Dim strConnString As String = ConfigurationManager.ConnectionStrings("MAN_DREP").ConnectionString
         Dim conn As New SqlConnection(strConnString)
         ' A request without SHOP fails here, since the missing value is Nothing. The trailing
         ' space added by Default.aspx is kept; SQL Server's = ignores trailing spaces.
@@ -47,7 +47,7 @@ Partial Public Class _Testing
 
     Public Sub dgTesting_ItemCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs)
         Dim masterconn As SqlConnection = New SqlConnection
-        masterconn.ConnectionString = "Server = dbserver.example; Database = MAN_DREP; integrated security=true"
+        masterconn.ConnectionString = ConfigurationManager.ConnectionStrings("MAN_DREP").ConnectionString
 
         Dim mastercomm As SqlCommand = New SqlCommand
         Dim masterr As SqlDataReader
