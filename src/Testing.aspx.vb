@@ -98,6 +98,8 @@ Partial Public Class _Testing
             End While
         Catch ex As Exception
 
+        Finally
+            masterconn.Close()
         End Try
     End Sub
 

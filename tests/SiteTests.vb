@@ -63,6 +63,11 @@ Public Class SiteTests
         Return WebUtility.HtmlDecode(Regex.Match(page, "<input type=""text""(?: value=""([^""]*)"")? name=""" & name & """").Groups(1).Value)
     End Function
 
+    ' Counts this machine's open TCP connections to the SQL Server stand-in's port 1433 (0599).
+    Private Function DatabaseConnections() As Integer
+        Return Regex.Matches(File.ReadAllText("/proc/net/tcp"), " [0-9A-F]+:[0-9A-F]{4} [0-9A-F]+:0599 01 ").Count
+    End Function
+
     <Fact>
     Public Sub ShopListShowsEachShopOnce()
         Dim page = [Get]("Default.aspx")
@@ -100,11 +105,18 @@ Public Class SiteTests
     <Fact>
     Public Sub SelectFillsTheBoxesAndLeavesANullColumnEmpty()
         Const url = "Testing.aspx?SHOP=PAINT%20"
-        Dim result = Click(url, [Get](url), "Select</a></td><td>016662002<")
+        Dim page = [Get](url)
+        Dim result = Click(url, page, "Select</a></td><td>016662002<")
         Assert.Equal("016662002", Box(result, "txtNIIN"))
         Assert.Equal("", Box(result, "txtFSC"))
         Assert.Equal("BRUSH, PAINT", Box(result, "txtNoun"))
         Assert.Equal("PAINT", Box(result, "txtShop"))
+        ' Each click hands its connection back, so more clicks open no more connections.
+        Dim connections = DatabaseConnections()
+        For clicks = 1 To 3
+            Click(url, page, "Select</a></td><td>016662002<")
+        Next
+        Assert.InRange(DatabaseConnections(), 0, connections)
     End Sub
 
     <Fact>
