@@ -24,9 +24,9 @@ Partial Public Class _Testing
     Sub BindData()
         Dim strConnString As String = ConfigurationManager.ConnectionStrings("MAN_DREP").ConnectionString
         Dim conn As New SqlConnection(strConnString)
-        ' A request without SHOP fails here, since the missing value is Nothing. The trailing
-        ' space added by Default.aspx is kept; SQL Server's = ignores trailing spaces.
-        Dim varSelect As String = Request.QueryString("SHOP").ToString
+        ' A request without SHOP lists no parts. The trailing space added by Default.aspx is
+        ' kept; SQL Server's = ignores trailing spaces.
+        Dim varSelect As String = If(Request.QueryString("SHOP"), "")
         conn.Open()
 
         ' Without ORDER BY, which 30 rows come back is not fixed.
