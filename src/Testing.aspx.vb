@@ -33,7 +33,7 @@ Partial Public Class _Testing
         Dim strSQLSelect As String = "SELECT top 30 [NIIN],FSC,Noun, Shop FROM [MTP_master] where Shop = @Shop"
         Dim dtAdapter As New SqlDataAdapter
         dtAdapter.SelectCommand = New SqlCommand(strSQLSelect, conn)
-        dtAdapter.SelectCommand.Parameters.AddWithValue("@Shop", varSelect.ToString)
+        dtAdapter.SelectCommand.Parameters.AddWithValue("@Shop", varSelect)
         Dim objDataset As New DataSet()
         dtAdapter.Fill(objDataset, "Testing")
         ' The whole DataSet goes into view state, so it is carried in the page on every round
@@ -107,7 +107,7 @@ Partial Public Class _Testing
 
         ' Set the page index before rebinding, or the grid shows the old page. BindData queries
         ' the database again.
-        dgTesting.CurrentPageIndex() = e.NewPageIndex
+        dgTesting.CurrentPageIndex = e.NewPageIndex
         BindData()
 
     End Sub
